@@ -1,0 +1,23 @@
+Option Strict On
+Option Explicit On
+
+Imports System
+Imports LANTAVIA.Libraries.Core
+Imports MIDETRA.DTM.FDT.Runtime
+
+''' <summary>
+''' Thin wrapper that hands the runtime context to the base FDT communication interface.
+''' </summary>
+<System.Runtime.InteropServices.ComVisible(False)> _
+Public Class CDtmFdtCommunicationInterface
+    Inherits CRTFdtCommunicationInterface
+
+#Region "internal functions"
+
+    Public Sub New(ByVal aRTContext As CRTContext)
+        MyBase.New(aRTContext)
+    End Sub
+
+#End Region
+
+End Class
