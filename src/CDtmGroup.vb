@@ -436,6 +436,17 @@ Public Class CDtmGroup
         End Get
     End Property
 
+    ''' <summary>
+    ''' Returns the tool tip of the item of a parameter specified by its name.
+    ''' </summary>
+    Private ReadOnly Property ToolTipText(ByVal aParameterName As String) As String Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUINavigationNode.ToolTipText
+        Get
+            ' The tool tip comes from the item's ToolTip property, read the same way as the help key.
+            Dim lItem As CGroupItem = Me.GetItemOfParameter(aParameterName)
+            Return Me.GetPropertyString(lItem.Key, "ToolTip")
+        End Get
+    End Property
+
     Private ReadOnly Property IsControl() As Boolean Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUINavigationNode.IsControl
         Get
             Return MyBase.IsControl

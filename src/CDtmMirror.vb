@@ -557,7 +557,7 @@ Public Class CDtmMirror
 
         Dim aDtmParameter As CDtmParameter = DirectCast(aParameter, CDtmParameter)
         ' Values are compared as strings. An unchanged value returns False without writing.
-        If aDtmParameter.Value = aValue Then Return False
+        If CStr(aDtmParameter.Value) = aValue Then Return False
 
         m_RtContext.Tracer.ReportMessage("CDtmDataModel.SetParameterValue vor call mirror.SetValueWait", RTSeverity.RTInfo)
         'No symbolic presentation, always raw text

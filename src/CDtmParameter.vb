@@ -315,19 +315,19 @@ ErrorWriting:
 
 #Region " IGUIParameter "
 
-    Public ReadOnly Property FullName() As String Implements IGUIParameter.FullName
+    Public ReadOnly Property FullName() As String Implements IGUIParameter.FullName, IRTParameter.FullName
         Get
             Return MyBase.Name
         End Get
     End Property
 
-    Public Overrides ReadOnly Property Label() As String Implements IGUIParameter.Label
+    Public Overrides ReadOnly Property Label() As String Implements IGUIParameter.Label, IRTParameter.Label
         Get
             Return MyBase.Label
         End Get
     End Property
 
-    Public Property Value() As Object
+    Public Property Value() As Object Implements IRTParameter.Value
         Get
             Dim lObject As Object = Nothing
             GetValue(lObject)
@@ -339,7 +339,7 @@ ErrorWriting:
         End Set
     End Property
 
-    Public ReadOnly Property IsDirectory() As Boolean Implements IGUIParameter.IsDirectory
+    Public ReadOnly Property IsDirectory() As Boolean Implements IGUIParameter.IsDirectory, IRTParameter.IsDirectory
         Get
             Return False
         End Get
