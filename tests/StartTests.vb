@@ -1,7 +1,39 @@
+Imports System.Windows.Forms
+Imports ExampleDtm
 Imports MIDETRA.DTM.DeviceDTM.Business
 Imports MIDETRA.DTM.FDT.Runtime
 
 Public Class StartTests
+
+    ''' <summary>A DTM whose data model refuses BMCP frames and maps the configuration key to an unknown parameter.</summary>
+    Private Class RefusingDtm
+        Inherits CExampleDtm
+
+        Public Sub New(ByVal aContext As CDtmContext)
+            MyBase.New(aContext, AppDomain.CurrentDomain.BaseDirectory)
+        End Sub
+
+        Protected Overrides Function CreateDataModel(ByVal aRtContext As CRTContext) As CDtmDataModel
+            Return New RefusingModel(aRtContext)
+        End Function
+    End Class
+
+    Private Class RefusingModel
+        Inherits CDtmDataModel
+
+        Public Sub New(ByVal aContext As CRTContext)
+            MyBase.New(aContext)
+        End Sub
+
+        Protected Overrides Function DeviceDataKeyToParamName(ByVal aKey As IRTDataModel.RTDeviceDataKey) As String
+            If aKey = IRTDataModel.RTDeviceDataKey.DtmSystemConfigurationParameter Then Return "_MAIN.NOT_THERE"
+            Return MyBase.DeviceDataKeyToParamName(aKey)
+        End Function
+
+        Protected Overrides Function UpdateBMCPFromFrame(ByVal aBmcpPar As IRTParameter, ByVal aNewValue As String) As Boolean
+            Return False
+        End Function
+    End Class
 
     <Fact>
     Public Sub CreateAndInitBuildTheModelFromTheDataModelFile()
@@ -15,7 +47,85 @@ Public Class StartTests
         End While
         Assert.Equal({"DEVICE_ADDRESS", "DEVICE_TAG", "API", "BMCP", "LEVEL", "MAX_LEVEL", "UNIT_MODE", "ALARMS", "RESET"}, lNames)
         Assert.Equal("Maximum level", lList.Lookup("/TB.MAX_LEVEL").Label)
+        Assert.Null(lList.Lookup("NOT_THERE"))
         Assert.Contains("IMPORTANT [Runtime] 0 channels created.", lFrame.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceDataReadsAndWritesTheMainParameters()
+        Dim lModel As IRTDataModel = New TestFrame().Context.DataModel
+        Assert.Equal(126, lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DeviceAddress))
+        lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DeviceAddress) = 12
+        lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DeviceTag) = "LT-101"
+        lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame) = "0A0B"
+        Assert.Equal(12, lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DeviceAddress))
+        Assert.Equal("LT-101", lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DeviceTag))
+        Assert.Equal("0A0B", lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame))
+        Assert.Null(lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmSystemConfigurationParameter))
+    End Sub
+
+    <Fact>
+    Public Sub DeviceDataOfAnUnknownParameterIsNothingAndARefusedBmcpThrows()
+        Dim lContext As New CDtmContext(AppDomain.CurrentDomain.BaseDirectory, New CRTDeviceInfo("PA", "PA", TestFrame.PROFIBUS_PA), Nothing, "LT-1", 1033)
+        Dim lDtm As New RefusingDtm(lContext)
+        lDtm.Create()
+        CType(lContext.DataModel, IRTPersist).CreateDataModel(New CRTDtmInit("1", "2", "3", "1.0", TestFrame.PROFIBUS_PA))
+        Dim lModel As IRTDataModel = lContext.DataModel
+        Assert.Null(lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmSystemConfigurationParameter))
+        lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmSystemConfigurationParameter) = "x"
+        Assert.Throws(Of ApplicationException)(Sub() lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame) = "0A0B")
+        Assert.Equal("", lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame))
+    End Sub
+
+    <Fact>
+    Public Sub BmcpIsUnmappedForABusCategoryOtherThanProfibusPa()
+        Dim lContext As New CDtmContext(AppDomain.CurrentDomain.BaseDirectory, New CRTDeviceInfo("DP", "DP", "036D1497-387B-11D4-86E1-00E0987270B9"), Nothing, "LT-1", 1033)
+        Dim lDtm As New CExampleDtm(lContext, AppDomain.CurrentDomain.BaseDirectory)
+        lDtm.Create()
+        CType(lContext.DataModel, IRTPersist).CreateDataModel(New CRTDtmInit("1", "2", "3", "1.0", "036D1497-387B-11D4-86E1-00E0987270B9"))
+        lContext.DataModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame) = "0A0B"
+        Assert.Null(lContext.DataModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame))
+    End Sub
+
+    <Fact>
+    Public Sub DtmPropertiesComeFromTheDtmAssembly()
+        Dim lModel As IRTDataModel = New TestFrame().Context.DataModel
+        Assert.Equal("Example PA Level DTM", lModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.Name))
+        Assert.Equal("Example Devices", lModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.Vendor))
+        Assert.Equal("1.2.0.0", lModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.Version))
+        Assert.Equal(IO.File.GetLastWriteTime(GetType(CExampleDtm).Assembly.Location).Date, lModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.Date))
+    End Sub
+
+    <Fact>
+    Public Sub DictionaryTextsReachTheRuntimeThroughTheTranslator()
+        Dim lFrame As New TestFrame()
+        Dim lTranslator As New CDtmTranslator(lFrame.Model.DtmDataServer)
+        Dim lText As String = "default"
+        Assert.True(lTranslator.GetTextEntry("Messages", "cannot_con_to_dev", Nothing, lText))
+        Assert.Equal("Cannot connect to the device.", lText)
+        Assert.False(lTranslator.GetTextEntry("Messages", "no_such_text", "tooltip", lText))
+        Assert.Equal("Cannot connect to the device.", lText)
+        Assert.Equal("Cannot connect to the device.", lFrame.Context.GetRuntimeDictionaryMessage("cannot_con_to_dev"))
+        Assert.Equal("no_such_text", lFrame.Context.GetRuntimeDictionaryMessage("no_such_text"))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigurationValuesComeFromTheConfigFileOrTheDefault()
+        Dim lFrame As New TestFrame()
+        Dim lEnvironment As CDtmAppEnvironment = CType(lFrame.Model.DtmMirror.Environment, CDtmAppEnvironment)
+        Assert.Equal("4", lEnvironment.GetConfigValue("FDT.AutoSaveRequest", 0))
+        Assert.Equal(60, lEnvironment.GetConfigValue("FDT.CommunicationTimeout", 60))
+        Assert.Equal("ExampleDtm", lEnvironment.MainAssemblyName)
+    End Sub
+
+    <Fact>
+    Public Sub MessagesGoThroughTheFrameOrAreLoggedWithoutAContainer()
+        Dim lFrame As New TestFrame()
+        Assert.Equal(DialogResult.OK, lFrame.Mirror.Environment.DisplayMessage("Shown"))
+        Assert.Equal({"Shown"}, lFrame.Container.Messages)
+        Dim lAlone As New TestFrame(False)
+        Assert.Equal(DialogResult.None, lAlone.Mirror.Environment.DisplayMessage("Logged"))
+        Assert.Contains("Error [Runtime] Logged", lAlone.Messages)
     End Sub
 
 End Class
