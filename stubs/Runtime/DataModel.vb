@@ -303,6 +303,7 @@ Namespace MIDETRA.DTM.Model.DataModel
         Private ReadOnly m_Progress As CCommunicationProgress
         Private ReadOnly m_Client As CTransClient
         Private m_IsSucceeded As Boolean
+        Private m_IsCompleted As Boolean
         Private m_IsSubmitted As Boolean
         Private m_IsWaitProcessed As Boolean
         Private m_ErrorCode As CCommandStatus = New COrderStatus(0, String.Empty)
@@ -382,7 +383,16 @@ Namespace MIDETRA.DTM.Model.DataModel
             End Get
         End Property
 
+        Friend ReadOnly Property IsCompleted() As Boolean
+            Get
+                Return m_IsCompleted
+            End Get
+        End Property
+
+        Friend Property IsFinished() As Boolean
+
         Friend Sub Complete(ByVal abSucceeded As Boolean, ByVal aError As CCommandStatus)
+            m_IsCompleted = True
             m_IsSucceeded = abSucceeded
             If aError IsNot Nothing Then m_ErrorCode = aError
         End Sub

@@ -144,6 +144,7 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
         Private ReadOnly m_TransIds As New CProcessTransIdList
         Private m_Progress As Short
         Private m_Changed As Integer
+        Friend m_Server As MIDETRA.DTM.Model.DataServer.CTransServer
 
         Friend Sub New(ByVal aOrder As COrder, ByVal astrClientInvokeId As String, ByVal astrServerInvokeId As String, ByVal abComplete As Boolean)
             m_Order = aOrder
@@ -228,6 +229,11 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
                 m_Changed = Value
             End Set
         End Property
+
+        ''' <summary>The runtime's process for the list is over: its transaction ends.</summary>
+        Friend Sub Finish()
+            If m_Server IsNot Nothing Then m_Server.FinishOrder(Me)
+        End Sub
 
         ''' <summary>Gives every command that has no status yet (it never ran) the status.</summary>
         Public Sub SetUnassignedStatus(ByVal aStatus As CCommandStatus)
@@ -401,6 +407,7 @@ Namespace MIDETRA.DTM.Model.DataServer
                 aList.Order.SetWaitProcessed()
                 Dim lStarted As Boolean = If(aList.Order.IsRead, ReadCommandList(aList), WriteCommandList(aList))
                 If Not lStarted Then m_Pending.Remove(aList)
+                FinishOrder(aList)
                 Return lStarted
             End SyncLock
         End Function
@@ -452,10 +459,20 @@ Namespace MIDETRA.DTM.Model.DataServer
                 m_Mirror.UpdateAllStates()
                 m_Mirror.OrderCompleted(lOrder)
             End If
-            IDeviceProvider_OnTransactionDone(CCommunicationProgress.TryCast(lOrder.Progress))
-            IDeviceProvider_CancelPendingTransaction(lOrder)
             Return True
         End Function
+
+        ''' <summary>
+        ''' Ends the transaction of a completed order, once: the device provider releases it. This
+        ''' runs after the whole completion, when the runtime's process or the submission is over.
+        ''' </summary>
+        Friend Sub FinishOrder(ByVal aList As CAsyncCommandList)
+            Dim lOrder As COrder = aList.Order
+            If Not lOrder.IsCompleted OrElse lOrder.IsFinished Then Return
+            lOrder.IsFinished = True
+            IDeviceProvider_OnTransactionDone(CCommunicationProgress.TryCast(lOrder.Progress))
+            IDeviceProvider_CancelPendingTransaction(lOrder)
+        End Sub
 
     End Class
 

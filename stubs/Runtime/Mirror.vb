@@ -478,6 +478,7 @@ Namespace MIDETRA.DTM.Model.DataModel
 #Region "Orders"
         Private Function NewCommandList(ByVal aOrder As COrder, ByVal astrInvokeId As String, ByVal aParameters As IEnumerable(Of CParameter)) As CAsyncCommandList
             Dim lList As New CAsyncCommandList(aOrder, astrInvokeId, astrInvokeId, aOrder.IsComplete())
+            lList.m_Server = m_Server
             For Each lParameter As CParameter In aParameters
                 lList.Add(New CCommand(lParameter, If(aOrder.IsRead, CCommand.eType.kRead, CCommand.eType.kWrite)))
             Next

@@ -277,8 +277,15 @@ Namespace MIDETRA.DTM.FDT.Runtime
             m_Canceled = False
             m_LastResult = m_Context.Communicator.Execute(m_GroupId, m_List, aProgress, aExtraData, Function() m_Canceled)
             aProgress.OnProcessFinished(m_GroupId, aExtraData)
+            FinishProcess(aExtraData)
             Return RTTransactionGroupStatus.Done
         End Function
+
+        ''' <summary>Tells the data server that the process of its command list is over.</summary>
+        Friend Shared Sub FinishProcess(ByVal aExtraData As Object)
+            Dim lList As CAsyncCommandList = TryCast(aExtraData, CAsyncCommandList)
+            If lList IsNot Nothing Then lList.Finish()
+        End Sub
 
         Public Sub CancelRequests()
             m_Canceled = True
@@ -356,6 +363,7 @@ Namespace MIDETRA.DTM.FDT.Runtime
                 m_Running = False
             End Try
             aProgress.OnProcessFinished(astrInvokeId, aExtraData)
+            CRTTransactionGroup.FinishProcess(aExtraData)
             Return True
         End Function
 
