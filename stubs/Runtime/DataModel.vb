@@ -927,8 +927,10 @@ Namespace MIDETRA.DTM.Model.DataModel
             Return True
         End Function
 
+        ''' <summary>Locked below the item's write level, or when its group is locked.</summary>
         Protected Function IsLocked(ByVal anUserLevel As Integer) As Boolean
-            Return anUserLevel < GetLevel("WriteLevel")
+            Dim lGroup As CGroup = TryCast(m_ItemAccessor, CGroup)
+            Return anUserLevel < GetLevel("WriteLevel") OrElse (lGroup IsNot Nothing AndAlso lGroup.IsLockedFor(anUserLevel))
         End Function
 
         Protected Function IsReadable(ByVal anUserLevel As Integer) As Boolean
@@ -1089,6 +1091,10 @@ Namespace MIDETRA.DTM.Model.DataModel
 
         Protected Function IsLocked(ByVal anUserLevel As Integer) As Boolean
             Return anUserLevel < GetLevel("WriteLevel")
+        End Function
+
+        Friend Function IsLockedFor(ByVal anUserLevel As Integer) As Boolean
+            Return IsLocked(anUserLevel)
         End Function
 
         Protected Function IsExpanded(ByVal anUserLevel As Integer) As Boolean
