@@ -13,11 +13,12 @@ Imports MIDETRA.DTM.Remoting
 Namespace MIDETRA.DTM.FDT.Runtime
 
     Public Interface IRTPersist
+        ''' <summary>tdsDirty is the data server's name for dpsModified.</summary>
         Enum RTDataPersistState
             dpsPersistent
             dpsLoading
             dpsModified
-            tdsDirty
+            tdsDirty = dpsModified
         End Enum
 
         Sub CreateDataModel(ByVal aDtmInit As CRTDtmInit)
