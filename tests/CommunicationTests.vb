@@ -78,4 +78,25 @@ Public Class CommunicationTests
         Assert.Equal({True, True, False}, lAborted.Select(Function(a) CBool(a(0))))
     End Sub
 
+    <Fact>
+    Public Sub MissingSdcSettingsAreLoggedAndCommunicationStillWorks()
+        Dim lAppPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "dtm-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(lAppPath, "Forms"))
+        Dim lModel As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Forms", "DTMDataModel.xml"))
+        IO.File.WriteAllText(IO.Path.Combine(lAppPath, "Forms", "DTMDataModel.xml"), lModel.Replace("<Table name=""_SDC_"">", "<Table name=""_UNUSED_"">"))
+        Dim lContext As New CDtmContext(lAppPath, New CRTDeviceInfo("PA", "PA", TestFrame.PROFIBUS_PA), Nothing, "LT-1", 1033)
+        Dim lDtm As New CExampleDtm(lContext, lAppPath)
+        lDtm.Create()
+        CType(lContext.DataModel, IRTPersist).CreateDataModel(New CRTDtmInit("1", "2", "3", "1.0", TestFrame.PROFIBUS_PA))
+        Dim lDevice As New CSimulatedDevice
+        lDevice.Value("TB.LEVEL") = "3"
+        lDevice.BusyAnswers = 1
+        Assert.True(lDtm.SetCommunication(New CFdtChannel(lDevice, TestFrame.PROFIBUS_PA)))
+        Assert.Contains("Error [Runtime] Cannot get setting COMM_ERR_RETRIES from table _SDC_.", lContext.Tracer.TraceService.Messages)
+        lDtm.DataServer.Mirror.ReadGroupParameter("GUI1", "10", "", False)
+        Assert.Contains("Error [Runtime] Cannot get setting DEVICE_BUSY_RETRIES from table _SDC_.", lContext.Tracer.TraceService.Messages)
+        Assert.Equal("The device is busy.", lDtm.DataServer.Mirror.GetParameter("LEVEL").StateErrorText)
+        IO.Directory.Delete(lAppPath, True)
+    End Sub
+
 End Class

@@ -128,4 +128,22 @@ Public Class StartTests
         Assert.Contains("Error [Runtime] Logged", lAlone.Messages)
     End Sub
 
+    <Fact>
+    Public Sub DtmVariablesAreWrittenAndReadAsDisplayStrings()
+        Dim lFrame As New TestFrame()
+        Dim lParameter As IRTParameter = lFrame.Context.DataModel.GetParameterList(Nothing).Lookup("TB.MAX_LEVEL")
+        Dim lDocument As New Xml.XmlDocument
+        lDocument.LoadXml("<fdt:Variable xmlns:fdt=""urn:dtm:variable""/>")
+        Assert.True(lParameter.WriteToDtmVariable(lDocument.DocumentElement))
+        Dim lDisplay As Xml.XmlElement = CType(lDocument.DocumentElement.FirstChild.FirstChild, Xml.XmlElement)
+        Assert.Equal("Display", lDisplay.LocalName)
+        Assert.Equal("10", lDisplay.GetAttribute("string"))
+        lDisplay.SetAttribute("string", "12.5")
+        Assert.True(lParameter.ReadFromDtmVariable(lDocument.DocumentElement))
+        Assert.Equal(12.5F, lParameter.Value)
+        Assert.Equal(IRTPersist.RTDataPersistState.dpsLoading, lFrame.Context.DtmDataState.DataPersistState)
+        lDocument.LoadXml("<fdt:Variable xmlns:fdt=""urn:dtm:variable""/>")
+        Assert.Throws(Of CRTXmlHelpers.CRTXmlException)(Function() lParameter.ReadFromDtmVariable(lDocument.DocumentElement))
+    End Sub
+
 End Class
