@@ -24,6 +24,12 @@ Public Class GuiTests
         lFrame.Mirror.SetParameterValue(lFrame.Mirror.GetParameter("MAX_LEVEL"), 4, "16")
         Assert.Equal(2, lFrame.Gui.ChangedParameters.Count)
         Assert.Equal(0, lFrame.Server.RegisteredGuiCount)
+        ' A system container hears changes but is no GUI observer.
+        Dim lContainer As New IGUIObserver("AX")
+        Assert.True(lFrame.Server.RegisterGuiObserver(MIDETRA.DTM.Model.DataModel.eControlingContext.SystemContainerOnly, lContainer))
+        lFrame.Mirror.SetParameterValue(lFrame.Mirror.GetParameter("MAX_LEVEL"), 4, "17")
+        Assert.Equal({"MAX_LEVEL"}, lContainer.ChangedParameters)
+        Assert.Equal(0, lFrame.Server.RegisteredGuiCount)
     End Sub
 
     <Fact>
@@ -178,6 +184,7 @@ Public Class GuiTests
         Assert.True(lFrame.Server.IsDeviceDataSource())
         Assert.Single(lFrame.EventsOf(IGUIObserver.GuiManEventType.aeDeviceDirtyState))
         lFrame.Persist.ReadFromPropBag(New CRTPropertyBag)
+        Assert.Single(lFrame.EventsOf(IGUIObserver.GuiManEventType.aeInstanceDataSetLoaded))
         Assert.Equal(DataSourceStates.DeviceAndLocalBusModification, lFrame.Server.DataState.DataSourceState)
         Assert.False(lFrame.Server.IsDeviceDataSource())
         Assert.Equal(InstanceDataSetStates.Reparameterized, lFrame.Server.DataState.InstanceDataSetState)
