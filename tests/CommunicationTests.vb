@@ -6,18 +6,6 @@ Imports MIDETRA.DTM.GUI.Interface.Remoting
 
 Public Class CommunicationTests
 
-    Private Class ModifiedParametersDtm
-        Inherits CExampleDtm
-
-        Public Sub New(ByVal aContext As CDtmContext)
-            MyBase.New(aContext, AppDomain.CurrentDomain.BaseDirectory)
-        End Sub
-
-        Protected Overrides Function CreateDataModel(ByVal aRtContext As CRTContext) As CDtmDataModel
-            Return New ModifiedParametersModel(aRtContext)
-        End Function
-    End Class
-
     Private Class ModifiedParametersModel
         Inherits CDtmDataModel
 
@@ -57,12 +45,9 @@ Public Class CommunicationTests
 
     <Fact>
     Public Sub AttachIsRefusedWhileCommunicationParametersAreModified()
-        Dim lContext As New CDtmContext(AppDomain.CurrentDomain.BaseDirectory, New CRTDeviceInfo("PA", "PA", TestFrame.PROFIBUS_PA), Nothing, "LT-1", 1033)
-        Dim lDtm As New ModifiedParametersDtm(lContext)
-        lDtm.Create()
-        CType(lContext.DataModel, IRTPersist).CreateDataModel(New CRTDtmInit("1", "2", "3", "1.0", TestFrame.PROFIBUS_PA))
-        Assert.False(lDtm.SetCommunication(New CFdtChannel(New CSimulatedDevice, TestFrame.PROFIBUS_PA)))
-        Assert.Contains("Error [Runtime] Communication cannot be set while communication parameters are modified.", lContext.Tracer.TraceService.Messages)
+        Dim lFrame As New TestFrame(aModel:=Function(c) New ModifiedParametersModel(c))
+        Assert.False(lFrame.Attach())
+        Assert.Contains("Error [Runtime] Communication cannot be set while communication parameters are modified.", lFrame.Messages)
     End Sub
 
     <Fact>
@@ -84,18 +69,13 @@ Public Class CommunicationTests
         IO.Directory.CreateDirectory(IO.Path.Combine(lAppPath, "Forms"))
         Dim lModel As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Forms", "DTMDataModel.xml"))
         IO.File.WriteAllText(IO.Path.Combine(lAppPath, "Forms", "DTMDataModel.xml"), lModel.Replace("<Table name=""_SDC_"">", "<Table name=""_UNUSED_"">"))
-        Dim lContext As New CDtmContext(lAppPath, New CRTDeviceInfo("PA", "PA", TestFrame.PROFIBUS_PA), Nothing, "LT-1", 1033)
-        Dim lDtm As New CExampleDtm(lContext, lAppPath)
-        lDtm.Create()
-        CType(lContext.DataModel, IRTPersist).CreateDataModel(New CRTDtmInit("1", "2", "3", "1.0", TestFrame.PROFIBUS_PA))
-        Dim lDevice As New CSimulatedDevice
-        lDevice.Value("TB.LEVEL") = "3"
-        lDevice.BusyAnswers = 1
-        Assert.True(lDtm.SetCommunication(New CFdtChannel(lDevice, TestFrame.PROFIBUS_PA)))
-        Assert.Contains("Error [Runtime] Cannot get setting COMM_ERR_RETRIES from table _SDC_.", lContext.Tracer.TraceService.Messages)
-        lDtm.DataServer.Mirror.ReadGroupParameter("GUI1", "10", "", False)
-        Assert.Contains("Error [Runtime] Cannot get setting DEVICE_BUSY_RETRIES from table _SDC_.", lContext.Tracer.TraceService.Messages)
-        Assert.Equal("The device is busy.", lDtm.DataServer.Mirror.GetParameter("LEVEL").StateErrorText)
+        Dim lFrame As New TestFrame(astrAppPath:=lAppPath)
+        lFrame.Device.BusyAnswers = 1
+        Assert.True(lFrame.Attach())
+        Assert.Contains("Error [Runtime] Cannot get setting COMM_ERR_RETRIES from table _SDC_.", lFrame.Messages)
+        lFrame.Mirror.ReadGroupParameter("GUI1", "10", "", False)
+        Assert.Contains("Error [Runtime] Cannot get setting DEVICE_BUSY_RETRIES from table _SDC_.", lFrame.Messages)
+        Assert.Equal("The device is busy.", lFrame.Mirror.GetParameter("LEVEL").StateErrorText)
         IO.Directory.Delete(lAppPath, True)
     End Sub
 

@@ -5,19 +5,7 @@ Imports MIDETRA.DTM.FDT.Runtime
 
 Public Class StartTests
 
-    ''' <summary>A DTM whose data model refuses BMCP frames and maps the configuration key to an unknown parameter.</summary>
-    Private Class RefusingDtm
-        Inherits CExampleDtm
-
-        Public Sub New(ByVal aContext As CDtmContext)
-            MyBase.New(aContext, AppDomain.CurrentDomain.BaseDirectory)
-        End Sub
-
-        Protected Overrides Function CreateDataModel(ByVal aRtContext As CRTContext) As CDtmDataModel
-            Return New RefusingModel(aRtContext)
-        End Function
-    End Class
-
+    ''' <summary>A data model that refuses BMCP frames and maps the configuration key to an unknown parameter.</summary>
     Private Class RefusingModel
         Inherits CDtmDataModel
 
@@ -66,11 +54,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub DeviceDataOfAnUnknownParameterIsNothingAndARefusedBmcpThrows()
-        Dim lContext As New CDtmContext(AppDomain.CurrentDomain.BaseDirectory, New CRTDeviceInfo("PA", "PA", TestFrame.PROFIBUS_PA), Nothing, "LT-1", 1033)
-        Dim lDtm As New RefusingDtm(lContext)
-        lDtm.Create()
-        CType(lContext.DataModel, IRTPersist).CreateDataModel(New CRTDtmInit("1", "2", "3", "1.0", TestFrame.PROFIBUS_PA))
-        Dim lModel As IRTDataModel = lContext.DataModel
+        Dim lModel As IRTDataModel = New TestFrame(aModel:=Function(c) New RefusingModel(c)).Context.DataModel
         Assert.Null(lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmSystemConfigurationParameter))
         lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmSystemConfigurationParameter) = "x"
         Assert.Throws(Of ApplicationException)(Sub() lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame) = "0A0B")
@@ -79,12 +63,9 @@ Public Class StartTests
 
     <Fact>
     Public Sub BmcpIsUnmappedForABusCategoryOtherThanProfibusPa()
-        Dim lContext As New CDtmContext(AppDomain.CurrentDomain.BaseDirectory, New CRTDeviceInfo("DP", "DP", "036D1497-387B-11D4-86E1-00E0987270B9"), Nothing, "LT-1", 1033)
-        Dim lDtm As New CExampleDtm(lContext, AppDomain.CurrentDomain.BaseDirectory)
-        lDtm.Create()
-        CType(lContext.DataModel, IRTPersist).CreateDataModel(New CRTDtmInit("1", "2", "3", "1.0", "036D1497-387B-11D4-86E1-00E0987270B9"))
-        lContext.DataModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame) = "0A0B"
-        Assert.Null(lContext.DataModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame))
+        Dim lModel As IRTDataModel = New TestFrame(astrBusCategory:="036D1497-387B-11D4-86E1-00E0987270B9").Context.DataModel
+        lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame) = "0A0B"
+        Assert.Null(lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DtmBmcpFrame))
     End Sub
 
     <Fact>

@@ -14,14 +14,33 @@ Friend Class TestFrame
     Public ReadOnly Dtm As CExampleDtm
     Public ReadOnly Gui As New IGUIObserver("GUI1")
 
-    Public Sub New(Optional ByVal abWithContainer As Boolean = True)
-        Dim lAppPath As String = AppDomain.CurrentDomain.BaseDirectory
-        Context = New CDtmContext(lAppPath, New CRTDeviceInfo("PA Level Transmitter", "Imagined level transmitter", PROFIBUS_PA), _
+    ''' <param name="aModel">Creates the DTM's data model; the example's own when Nothing.</param>
+    ''' <param name="astrAppPath">The DTM's folder (forms and configuration); the test's output when Nothing.</param>
+    Public Sub New(Optional ByVal abWithContainer As Boolean = True, Optional ByVal astrBusCategory As String = PROFIBUS_PA, _
+                   Optional ByVal aModel As Func(Of CRTContext, CDtmDataModel) = Nothing, Optional ByVal astrAppPath As String = Nothing)
+        Dim lAppPath As String = If(astrAppPath, AppDomain.CurrentDomain.BaseDirectory)
+        Context = New CDtmContext(lAppPath, New CRTDeviceInfo("PA Level Transmitter", "Imagined level transmitter", astrBusCategory), _
                                   If(abWithContainer, Container, Nothing), "LT-101", 1033)
-        Dtm = New CExampleDtm(Context, lAppPath)
+        Dtm = If(aModel Is Nothing, New CExampleDtm(Context, lAppPath), New ModelDtm(Context, lAppPath, aModel))
         Dtm.Create()
-        Persist.CreateDataModel(New CRTDtmInit("0x0042", "0x7A01", "PA", "1.0", PROFIBUS_PA))
+        Persist.CreateDataModel(New CRTDtmInit("0x0042", "0x7A01", "PA", "1.0", astrBusCategory))
     End Sub
+
+    ''' <summary>The example DTM with a data model of the test's own.</summary>
+    Private Class ModelDtm
+        Inherits CExampleDtm
+
+        Private ReadOnly m_Model As Func(Of CRTContext, CDtmDataModel)
+
+        Public Sub New(ByVal aContext As CDtmContext, ByVal astrPath As String, ByVal aModel As Func(Of CRTContext, CDtmDataModel))
+            MyBase.New(aContext, astrPath)
+            m_Model = aModel
+        End Sub
+
+        Protected Overrides Function CreateDataModel(ByVal aRtContext As CRTContext) As CDtmDataModel
+            Return m_Model(aRtContext)
+        End Function
+    End Class
 
     Public ReadOnly Property Model() As CDtmDataModel
         Get
