@@ -11,7 +11,7 @@ Public Class PersistTests
         lFrame.Model.Channels("PV") = "LEVEL"
         lModel.DeviceData(IRTDataModel.RTDeviceDataKey.DeviceTag) = "LT-101"
         Dim lBag As New CRTPropertyBag
-        lFrame.Persist.WriteToPropBag(lBag)
+        lFrame.Context.DtmDataState.SaveToPropBag(lBag)
         Assert.Equal("LT-101", lBag.ReadProperty("_MAIN.DEVICE_TAG", Nothing))
         Assert.Equal(5L, lBag.ReadProperty("TB.ALARMS", Nothing))
         Assert.Equal(1, lBag.ReadProperty("Channels.Count", Nothing))

@@ -34,12 +34,6 @@ Namespace MIDETRA.DTM.Model.DataModel
         Public Sub New(ByVal astrFunctionId As String)
             m_FunctionId = astrFunctionId
         End Sub
-
-        Public ReadOnly Property FunctionId() As String
-            Get
-                Return m_FunctionId
-            End Get
-        End Property
     End Class
 
     Public Interface IMirrorGlobalData
@@ -70,12 +64,6 @@ Namespace MIDETRA.DTM.Model.DataModel
             Set(ByVal Value As eAction)
                 m_OriginAction = Value
             End Set
-        End Property
-
-        Friend ReadOnly Property CurrentAction() As eAction
-            Get
-                Return m_OriginAction
-            End Get
         End Property
     End Class
 
@@ -128,10 +116,6 @@ Namespace MIDETRA.DTM.Model.DataModel
         Public Sub New(ByVal astrDeviceVersion As String, ByVal astrManufacturerId As String, ByVal astrDeviceTypeId As String, ByVal astrSubDeviceType As String)
             m_Parts = New String() {astrDeviceVersion, astrManufacturerId, astrDeviceTypeId, astrSubDeviceType}
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return String.Join("/", m_Parts)
-        End Function
     End Class
 
     ''' <summary>Base of the event logs that hand messages on to a tracer.</summary>
@@ -211,18 +195,6 @@ Namespace MIDETRA.DTM.Model.DataModel
         Public ReadOnly Property State() As eState
             Get
                 Return m_State
-            End Get
-        End Property
-
-        Public ReadOnly Property Percent() As Integer
-            Get
-                Return m_Percent
-            End Get
-        End Property
-
-        Public ReadOnly Property Message() As String
-            Get
-                Return m_Message
             End Get
         End Property
 
@@ -354,12 +326,6 @@ Namespace MIDETRA.DTM.Model.DataModel
         Public ReadOnly Property ValidateType() As eValidateType
             Get
                 Return eValidateType.Disabled
-            End Get
-        End Property
-
-        Public ReadOnly Property IsSubmitted() As Boolean
-            Get
-                Return m_IsSubmitted AndAlso m_IsWaitProcessed
             End Get
         End Property
 
@@ -872,11 +838,6 @@ Namespace MIDETRA.DTM.Model.DataModel
             End Get
         End Property
 
-        Friend ReadOnly Property SeparatorName() As String
-            Get
-                Return m_Name
-            End Get
-        End Property
     End Class
 
     ''' <summary>An entry of a group: a parameter (type _PARAMETER) or a separator (_SEPARATOR).</summary>

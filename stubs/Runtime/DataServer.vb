@@ -208,12 +208,6 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
             End Set
         End Property
 
-        Public ReadOnly Property ProgressPercent() As Short
-            Get
-                Return m_Progress
-            End Get
-        End Property
-
         Public ReadOnly Property TransIdList() As CProcessTransIdList
             Get
                 Return m_TransIds

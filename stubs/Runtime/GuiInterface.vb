@@ -458,12 +458,6 @@ Namespace MIDETRA.DTM.Remoting
         Public Sub New(ByVal aTarget As Object)
             m_Target = aTarget
         End Sub
-
-        Public ReadOnly Property Target() As Object
-            Get
-                Return m_Target
-            End Get
-        End Property
     End Class
 
 End Namespace

@@ -169,12 +169,6 @@ Namespace MIDETRA.DTM.Model.DataModel
             Return Nothing
         End Function
 
-        Friend ReadOnly Property AllParameters() As ICollection(Of CParameter)
-            Get
-                Return m_Parameters.Values
-            End Get
-        End Property
-
         Friend ReadOnly Property MirrorEventLog() As IEventLog
             Get
                 Return EventLog

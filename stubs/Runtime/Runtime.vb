@@ -700,12 +700,6 @@ Namespace MIDETRA.DTM.FDT.Runtime
             m_Type = aType
         End Sub
 
-        Public ReadOnly Property ControlType() As Type
-            Get
-                Return m_Type
-            End Get
-        End Property
-
         Public Shared Widening Operator CType(ByVal aType As Type) As CRTActiveXControl
             If aType Is Nothing Then Return Nothing
             Return New CRTActiveXControl(aType)
