@@ -107,30 +107,14 @@ Namespace MIDETRA.DTM.Model.CommunicationModel
     End Class
 
     Public Class CCommandList
+        Inherits CProcessList(Of CCommand)
+
         Public Enum eTransResult
             Undefined
             Done
             Failed
             FailedInvalidData
         End Enum
-
-        Private ReadOnly m_Commands As New List(Of CCommand)
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return m_Commands.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CCommand
-            Get
-                Return m_Commands(anIndex)
-            End Get
-        End Property
-
-        Friend Sub Add(ByVal aCommand As CCommand)
-            m_Commands.Add(aCommand)
-        End Sub
     End Class
 
     ''' <summary>The commands of one order of the mirror.</summary>

@@ -232,24 +232,29 @@ Namespace ICS.Libraries.ProcessModel
     Public MustInherit Class CProcessTag
     End Class
 
-    Public Class CProcessTagList
-        Private ReadOnly m_Tags As New List(Of CProcessTag)
+    ''' <summary>A read-only list for its users; the stand-ins fill it.</summary>
+    Public MustInherit Class CProcessList(Of T)
+        Private ReadOnly m_Items As New List(Of T)
 
         Public ReadOnly Property Count() As Integer
             Get
-                Return m_Tags.Count
+                Return m_Items.Count
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CProcessTag
+        Default Public ReadOnly Property Item(ByVal anIndex As Integer) As T
             Get
-                Return m_Tags(anIndex)
+                Return m_Items(anIndex)
             End Get
         End Property
 
-        Friend Sub Add(ByVal aTag As CProcessTag)
-            m_Tags.Add(aTag)
+        Friend Sub Add(ByVal aItem As T)
+            m_Items.Add(aItem)
         End Sub
+    End Class
+
+    Public Class CProcessTagList
+        Inherits CProcessList(Of CProcessTag)
     End Class
 
     Public Class CProcessTransIdList
@@ -276,23 +281,7 @@ Namespace ICS.Libraries.ProcessModel
     End Class
 
     Public Class CProcessBlockList
-        Private ReadOnly m_Blocks As New List(Of CProcessBlock)
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return m_Blocks.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CProcessBlock
-            Get
-                Return m_Blocks(anIndex)
-            End Get
-        End Property
-
-        Friend Sub Add(ByVal aBlock As CProcessBlock)
-            m_Blocks.Add(aBlock)
-        End Sub
+        Inherits CProcessList(Of CProcessBlock)
     End Class
 
     Public MustInherit Class CProcessGroup

@@ -598,10 +598,7 @@ Namespace MIDETRA.DTM.FDT.Runtime
 
     ''' <summary>Receives the frame's communication events for the DTM.</summary>
     Public Class CRTFdtCommunicationInterface
-        Private ReadOnly m_Context As CRTContext
-
         Protected Sub New(ByVal aRTContext As CRTContext)
-            m_Context = aRTContext
         End Sub
     End Class
 
