@@ -123,6 +123,13 @@ Public Class StartTests
         Assert.True(lParameter.ReadFromDtmVariable(lDocument.DocumentElement))
         Assert.Equal(12.5F, lParameter.Value)
         Assert.Equal(IRTPersist.RTDataPersistState.dpsLoading, lFrame.Context.DtmDataState.DataPersistState)
+        lDisplay.SetAttribute("string", "two")
+        Dim lError As Exception = Assert.Throws(Of CRTXmlHelpers.CRTXmlException)(Function() lParameter.ReadFromDtmVariable(lDocument.DocumentElement))
+        Assert.IsType(Of InvalidCastException)(lError.InnerException)
+        Assert.Equal(12.5F, lParameter.Value)
+        lDisplay.SetAttribute("string", "INF")
+        Assert.True(lParameter.ReadFromDtmVariable(lDocument.DocumentElement))
+        Assert.Equal(Single.PositiveInfinity, lParameter.Value)
         lDocument.LoadXml("<fdt:Variable xmlns:fdt=""urn:dtm:variable""/>")
         Assert.Throws(Of CRTXmlHelpers.CRTXmlException)(Function() lParameter.ReadFromDtmVariable(lDocument.DocumentElement))
     End Sub

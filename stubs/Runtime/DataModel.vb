@@ -628,7 +628,9 @@ Namespace MIDETRA.DTM.Model.DataModel
             End If
         End Sub
 
+        ''' <summary>Takes a converted value; the empty value of a text that did not convert is refused.</summary>
         Protected Sub SetValueModified(ByVal aValue As CProcessValue)
+            If aValue Is CProcessValue.Empty Then Throw New InvalidCastException("The value did not convert to " & m_Type.ToString() & ".")
             m_Value = aValue
             m_Modified = Not aValue.Equals(m_Persistent)
         End Sub
