@@ -47,7 +47,7 @@ Public Class CDtmEventTracer
 				Case EventLogLevel.Information, EventLogLevel.Notification
 					MessageType = ITracer.RTSeverity.Diagnostic
 				Case EventLogLevel.ModuleDefinedInfo
-					MessageType = ITracer.RTSeverity.Critical
+					MessageType = ITracer.RTSeverity.Diagnostic
 				Case EventLogLevel.NotificationWithPopup
 					MessageType = ITracer.RTSeverity.Information
 				Case EventLogLevel.ErrorAction, EventLogLevel.ModuleDefinedError

@@ -519,7 +519,7 @@ Public Class CDtmMirror
             If Not Me.m_GUIObserver Is Nothing Then Me.m_GUIObserver.GUIEvent(IGUIObserver.GuiManEventType.EvStartCyclicRefresh, Nothing)
         Else
             If Not Me.m_GUIObserver Is Nothing Then Me.m_GUIObserver.GUIEvent(IGUIObserver.GuiManEventType.EvCancelMessage, Nothing)
-            If Me.StopReadGroupCyclic(astrGuiId, False) Then Return False
+            If Not Me.StopReadGroupCyclic(astrGuiId, False) Then Return False
         End If
         Return True
     End Function
@@ -550,6 +550,7 @@ Public Class CDtmMirror
             m_GuiPrintFunctionCall.Add(lFunctionId, aFCall)
         End If
         m_RtContext.FDTContainer.OnPrint(m_RtContext.SystemTag, astrFunctionCall)
+        Return True
     End Function
 
     Private Function IGUIMirror_SetParameterValue(ByVal aParameter As IGUIParameter, ByVal aUserLevel As Integer, ByVal aValue As String) As Boolean Implements IGUIMirror.SetParameterValue

@@ -328,7 +328,9 @@ Public Class CDtmServer
         If (transProgress.State = CCommunicationProgress.eState.Canceled) Then
             bError = True
             ShowCommErrorMessage(aOrder)
-            m_GuiObserver.GUIEvent(GuiManEventType.aeCanceled, Nothing)
+            If (Not m_GuiObserver Is Nothing) Then
+                m_GuiObserver.GUIEvent(GuiManEventType.aeCanceled, Nothing)
+            End If
         Else
             If (bError) Then
                 ShowCommErrorMessage(aOrder)
@@ -606,10 +608,11 @@ Public Class CDtmServer
 
     Protected Overrides Function CancelExecutingCommandList(ByVal aCommandList As CAsyncCommandList) As Boolean
         Dim strInvokeId As String = aCommandList.ServerInvokeId
-        ' Online parameter lists are cancelled through OnlineParameters. Private functions use
-        ' the empty id they were started with. Transaction groups are cancelled only if still
-        ' registered, and an unknown id returns False.
+        ' Online parameter lists are cancelled through OnlineParameters with the client id they
+        ' were started with; private functions use the empty id. Transaction groups are
+        ' cancelled only if still registered, and an unknown id returns False.
         If (aCommandList.IsComplete) Then
+            strInvokeId = aCommandList.ClientInvokeId
             If (aCommandList.IsPrivateFunc) Then
                 strInvokeId = String.Empty
             End If
@@ -641,6 +644,7 @@ Public Class CDtmServer
         If (Not MyBase.IDeviceProvider_OnTransactionDone(aProgress)) Then Return False
         ' Releases the connection opened in IDeviceProvider_OnDoTransaction.
         CloseConnection()
+        Return True
     End Function
 
     Protected Overrides Sub IDeviceProvider_CancelPendingTransaction(ByVal aOrder As COrder)
@@ -844,9 +848,15 @@ Public Class CDtmServer
         If Not aModelBase.Open() Then Return Nothing
 
         Dim aMainTable As New CTrovisMainTable
-        If Not aMainTable.Open(aModelBase.ModelDatabase()) Then Return Nothing
+        If Not aMainTable.Open(aModelBase.ModelDatabase()) Then
+            aModelBase.Close()
+            Return Nothing
+        End If
         Dim aIconTable As CTrovisIconTable = aMainTable.GetIconTable(aModelBase.ModelDatabase)
-        If aIconTable Is Nothing Then Return Nothing
+        If aIconTable Is Nothing Then
+            aModelBase.Close()
+            Return Nothing
+        End If
 
         Dim aHashTable As New Hashtable
         Dim i As Integer
@@ -1332,7 +1342,7 @@ Public Class CDtmServer
                 m_RtContext.DtmDataState.DataSetState = CRTDtmDataState.RTDtmDataSetState.dssValid
             End If
         End If
-
+        Return True
     End Function
 
     Private Function IGUIDataServer_OnTerminateGUI(ByVal abIsDeviceDataSource As Boolean, ByVal astrInvokeId As String) As Boolean Implements IGUIDataServer.OnTerminateGUI

@@ -39,9 +39,9 @@ Public Class CDtmTable
     Public Function GetEntryByKey(ByVal aKey As String, _
                                   ByVal aSearchColumn As String) As String
         Dim lstrValue As String = String.Empty
-        ' Returns the Key column of the row whose aSearchColumn value equals aKey. This is the
-        ' same lookup as GetEntryByKeyAndColumn with the column fixed to Key.
-        MyBase.GetRefString(KEY, aSearchColumn, aKey, lstrValue)
+        ' Returns the Entry column of the row whose aSearchColumn value equals aKey. This is the
+        ' same lookup as GetEntryByKeyAndColumn with the column fixed to Entry.
+        MyBase.GetRefString(ENTRY, aSearchColumn, aKey, lstrValue)
         Return lstrValue
     End Function
 
@@ -76,10 +76,9 @@ Public Class CDtmTable
 
         For llngIndex As Integer = 0 To MyBase.RowCount - 1
             lstrKey = MyBase.GetItemString(llngIndex, KEY)
-            ' With aIgnoreEmptyKeys False, empty keys are added too. Hashtable.Add throws
-            ' ArgumentException on a repeated key, so two rows with the same key, or two empty
-            ' keys, make the whole call fail.
-            If (lstrKey <> String.Empty OrElse Not aIgnoreEmptyKeys) Then
+            ' With aIgnoreEmptyKeys False, empty keys are added too. Of two rows with the same
+            ' key, or two empty keys, the first row's entry is kept.
+            If (lstrKey <> String.Empty OrElse Not aIgnoreEmptyKeys) AndAlso Not larrEntries.ContainsKey(lstrKey) Then
                 lstrEntry = MyBase.GetItemString(llngIndex, ENTRY)
                 larrEntries.Add(lstrKey, lstrEntry)
             End If

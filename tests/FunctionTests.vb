@@ -13,7 +13,7 @@ Public Class FunctionTests
     End Function
 
     Private Shared Function Documentation(ByVal aFrame As TestFrame, ByVal abChildren As Boolean) As XmlDocument
-        aFrame.Mirror.PrintGroupParameter(MEASUREMENT, "10", abChildren)
+        Assert.True(aFrame.Mirror.PrintGroupParameter(MEASUREMENT, "10", abChildren))
         Dim lDocument As New XmlDocument
         lDocument.LoadXml(aFrame.Context.FunctionMan.GetDocumentationXML(CallOf(aFrame, MEASUREMENT)))
         Return lDocument

@@ -39,7 +39,7 @@ Public Class GuiTests
         Assert.Equal("Feet", lUnits("ft"))
         Assert.Equal(0, lFrame.Server.GetTableEntries("NO_TABLE").Count)
         Assert.Equal("Profibus PA, profile 3.02", lFrame.Server.GetMainTableEntries()("ADDITIONAL_INFO_LINE"))
-        Assert.Equal("m", lFrame.Model.DtmDataServer.GetTableEntriesByKeys("UNITS", {"Metre"}, "Entry")("Metre"))
+        Assert.Equal("Feet", lFrame.Model.DtmDataServer.GetTableEntriesByKeys("UNITS", {"ft"}, "Key")("ft"))
         Dim lHelp As Hashtable = lFrame.Server.GetHelpMenuEntries()
         Assert.Equal({"Operating manual", Path("Help/manual.txt")}, lHelp("0"))
         Assert.Equal(1, lHelp.Count)
@@ -212,7 +212,7 @@ Public Class GuiTests
 
         lFrame.Mirror.SetParameterValue(lFrame.Mirror.GetParameter("MAX_LEVEL"), 4, "25")
         lFrame.Mirror.DoGlobalValidate()
-        lFrame.Server.SetDataSetModified("10")
+        Assert.True(lFrame.Server.SetDataSetModified("10"))
         Assert.Equal(CRTDtmDataState.RTDtmDataSetState.dssInvalid, lFrame.Context.DtmDataState.DataSetState)
         Assert.Equal(IRTPersist.RTDataPersistState.tdsDirty, lFrame.Context.DtmDataState.DataPersistState)
         Assert.True(lFrame.Server.DoSaveRequest())

@@ -107,6 +107,8 @@ Public Class StartTests
         Dim lAlone As New TestFrame(False)
         Assert.Equal(DialogResult.None, lAlone.Mirror.Environment.DisplayMessage("Logged"))
         Assert.Contains("Error [Runtime] Logged", lAlone.Messages)
+        lFrame.Model.DtmMirror.Environment.EventLog.Report(New ICS.Libraries.EventLog.CEventMessage(ICS.Libraries.EventLog.EventLogLevel.ModuleDefinedInfo, "Scaled"))
+        Assert.Contains("Diagnostic [Datamodel] Scaled", lFrame.Messages)
     End Sub
 
     <Fact>

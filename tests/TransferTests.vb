@@ -133,11 +133,12 @@ Public Class TransferTests
         While lFrame.EventsOf(IGUIObserver.GuiManEventType.EvCyclicRefresh).Count < 2 AndAlso lWatch.ElapsedMilliseconds < 5000
             Threading.Thread.Sleep(10)
         End While
-        lFrame.Mirror.CyclicRefreshGroupParameter(0, "GUI1", "10", "", False)
+        Assert.True(lFrame.Mirror.CyclicRefreshGroupParameter(0, "GUI1", "10", "", False))
         Dim lCount As Integer = lFrame.EventsOf(IGUIObserver.GuiManEventType.EvCyclicRefresh).Count
         Threading.Thread.Sleep(100)
         Assert.True(lCount >= 2)
         Assert.Equal(lCount, lFrame.EventsOf(IGUIObserver.GuiManEventType.EvCyclicRefresh).Count)
+        Assert.False(lFrame.Mirror.CyclicRefreshGroupParameter(0, "GUI1", "10", "", False))
         Assert.Equal({"GUI1", True, True}, lFrame.EventsOf(IGUIObserver.GuiManEventType.EvCyclicRefresh).First())
         Assert.Single(lFrame.EventsOf(IGUIObserver.GuiManEventType.EvStartCyclicRefresh))
     End Sub
@@ -161,6 +162,12 @@ Public Class TransferTests
         Assert.Single(lFrame.EventsOf(IGUIObserver.GuiManEventType.aeCanceled))
         Assert.Empty(lFrame.Context.OnlineParameters.EndedProcesses)
         Assert.False(lFrame.Context.DataModel.CancelUpDownload("UP1"))
+        ' Without a GUI observer the cancelled upload still ends with the error message.
+        Dim lAlone As New TestFrame()
+        lAlone.Attach()
+        lAlone.Device.BeforeRequest = Sub(aName As String) lAlone.Context.DataModel.CancelUpDownload("UP1")
+        Assert.True(lAlone.Context.DataModel.TriggerUpDownload("UP1", "", False))
+        Assert.Equal({"Communication error while reading parameters." & Environment.NewLine & Environment.NewLine & "Check the connection and try again."}, lAlone.Container.Messages)
     End Sub
 
 End Class
