@@ -93,7 +93,7 @@ Public Class CDtmDataModel
             ' server does not know also reads as Nothing.
             Dim l_ParamName As String = DeviceDataKeyToParamName(aKey)
             If l_ParamName.Length = 0 Then Return Nothing
-            Dim l_Parameter As IRTParameter = CType(m_DataServer.GetParameter(l_ParamName), IRTParameter)
+            Dim l_Parameter As IRTParameter = m_DataServer.GetParameter(l_ParamName)
             If l_Parameter Is Nothing Then
                 Return Nothing
             Else
@@ -105,7 +105,7 @@ Public Class CDtmDataModel
             ' are dropped silently.
             Dim l_ParamName As String = DeviceDataKeyToParamName(aKey)
             If l_ParamName.Length = 0 Then Exit Property
-            Dim l_Parameter As IRTParameter = CType(m_DataServer.GetParameter(l_ParamName), IRTParameter)
+            Dim l_Parameter As IRTParameter = m_DataServer.GetParameter(l_ParamName)
             If l_Parameter Is Nothing Then Exit Property
             ' The frame goes through UpdateBMCPFromFrame, so a derived model can split it into
             ' child parameters or refuse it. A refusal surfaces as ApplicationException. Value

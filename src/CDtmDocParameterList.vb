@@ -176,7 +176,7 @@ Public Class CDtmDocParameterList
         If Not l_NextNode Is Nothing Then
             Return l_NextNode
         End If
-        l_NextNode = CType(aCurrentNode.NextSibling, CDtmGroup)
+        l_NextNode = aCurrentNode.NextSibling
         If Not l_NextNode Is Nothing Then
             Return l_NextNode
         End If
@@ -201,12 +201,12 @@ Public Class CDtmDocParameterList
             Dim l_Child As CDtmGroup
             l_Child = CType(aNode.GetChild(i), CDtmGroup)
             If l_AllChilds Then
-                Return CType(l_Child, CDtmGroup)
+                Return l_Child
             End If
             ' Returns only the first child that is both visible and printable. Later children
             ' are reached through GetNextSiblingNode.
             If l_Child.IsVisible(l_CurrentUserLevel) AndAlso l_Child.IsPrintable(l_CurrentUserLevel) Then
-                Return CType(l_Child, CDtmGroup)
+                Return l_Child
             End If
         Next
         Return Nothing
@@ -217,17 +217,17 @@ Public Class CDtmDocParameterList
     ''' </summary>
     Private Function GetNextSiblingNode(ByVal aNode As CDtmGroup) As CDtmGroup
         Dim l_Sibling As CDtmGroup
-        l_Sibling = CType(aNode.NextSibling, CDtmGroup)
+        l_Sibling = aNode.NextSibling
         Dim l_AllNextSibling As Boolean = False
         Dim l_CurrentUserLevel As Integer = m_Mirror.UserLevel
         Do While Not l_Sibling Is Nothing
             If l_AllNextSibling Then
-                Return CType(l_Sibling, CDtmGroup)
+                Return l_Sibling
             End If
             If l_Sibling.IsVisible(l_CurrentUserLevel) AndAlso l_Sibling.IsPrintable(l_CurrentUserLevel) Then
-                Return CType(l_Sibling, CDtmGroup)
+                Return l_Sibling
             End If
-            l_Sibling = CType(l_Sibling.NextSibling, CDtmGroup)
+            l_Sibling = l_Sibling.NextSibling
         Loop
         Return Nothing
     End Function

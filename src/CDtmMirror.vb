@@ -208,16 +208,16 @@ Public Class CDtmMirror
         ' Writability is checked first. The inconsistency check runs only for writable groups, so
         ' at most one message is shown.
         If (aGroup.IsWriteable(Me.UserLevel, abWriteChildren) = False) Then
-            aErrorMessage = m_RtContext.GetRuntimeDictionaryMessage(("no_commands_for_param_download"))
+            aErrorMessage = m_RtContext.GetRuntimeDictionaryMessage("no_commands_for_param_download")
             bSucceeded = False
         ElseIf aGroup.IsInvalidModified(abWriteChildren, Me.UserLevel) Then
-            aErrorMessage = m_RtContext.GetRuntimeDictionaryMessage(("cannot_start_incon_param_download"))
+            aErrorMessage = m_RtContext.GetRuntimeDictionaryMessage("cannot_start_incon_param_download")
             bSucceeded = False
         End If
         If Not aErrorMessage Is Nothing Then
             ' The same text goes both to the progress object and to a warning box.
             DirectCast(aProgress, IWorkProgress).SetMessage(100, aErrorMessage)
-            DirectCast(m_RtContext, CRTContext).DisplayMessage(aErrorMessage, Nothing, MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, Nothing, Nothing)
+            m_RtContext.DisplayMessage(aErrorMessage, Nothing, MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, Nothing, Nothing)
         End If
         Return bSucceeded
     End Function
@@ -226,12 +226,12 @@ Public Class CDtmMirror
         Dim aErrorMessage As String = Nothing
         Dim bSucceeded As Boolean = True
         If (aGroup.IsReadable(Me.UserLevel, abReadChildren) = False) Then
-            aErrorMessage = m_RtContext.GetRuntimeDictionaryMessage(("no_commands_for_param_upload"))
+            aErrorMessage = m_RtContext.GetRuntimeDictionaryMessage("no_commands_for_param_upload")
             bSucceeded = False
         End If
         If Not aErrorMessage Is Nothing Then
             DirectCast(aProgress, IWorkProgress).SetMessage(100, aErrorMessage)
-            DirectCast(m_RtContext, CRTContext).DisplayMessage(aErrorMessage, Nothing, MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, Nothing, Nothing)
+            m_RtContext.DisplayMessage(aErrorMessage, Nothing, MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, Nothing, Nothing)
         End If
         Return bSucceeded
     End Function
@@ -239,7 +239,7 @@ Public Class CDtmMirror
     Protected Overrides Function IsParamListWriteable(ByVal aParamList As CProcessTagList, ByVal aProgress As CCommunicationProgress) As Boolean
         ' No message is shown when the base check passes.
         If (MyBase.IsParamListWriteable(aParamList, aProgress)) Then Return True
-        DirectCast(m_RtContext, CRTContext).DisplayMessage(m_RtContext.GetRuntimeDictionaryMessage("cannot_start_incon_param_download"), Nothing, MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, Nothing, Nothing)
+        m_RtContext.DisplayMessage(m_RtContext.GetRuntimeDictionaryMessage("cannot_start_incon_param_download"), Nothing, MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, Nothing, Nothing)
         Return False
     End Function
 

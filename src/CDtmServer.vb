@@ -1017,7 +1017,7 @@ Public Class CDtmServer
 
     Public Function GetParameter(ByVal aName As String) As CDtmParameter
 
-        Return CType(DtmMirror.GetParameter(aName), CDtmParameter)
+        Return DtmMirror.GetParameter(aName)
 
     End Function
 

@@ -143,7 +143,7 @@ Public Class CDtmParameterList
 
     Private Function GetParameter(ByVal aName As String) As CDtmParameter
 
-        Return CType(m_DtmMirror.GetParameter(aName), CDtmParameter)
+        Return m_DtmMirror.GetParameter(aName)
 
 
     End Function
