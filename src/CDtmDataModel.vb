@@ -327,8 +327,7 @@ Public Class CDtmDataModel
     ''' </summary>
     Public ReadOnly Property Parameters() As ArrayList
         Get
-            Dim l_Parameter As ArrayList = m_DataServer.GetParameters()
-            Return l_Parameter
+            Return m_DataServer.GetParameters()
         End Get
     End Property
 
@@ -337,8 +336,7 @@ Public Class CDtmDataModel
     ''' </summary>
     Public ReadOnly Property Channels() As Hashtable
         Get
-            Dim l_Channels As Hashtable = m_Channels
-            Return l_Channels
+            Return m_Channels
         End Get
     End Property
 

@@ -162,11 +162,7 @@ Public Class CDtmDocParameterList
             Loop
         End If
 
-        If l_GroupItem Is Nothing Then
-            Return Nothing
-        Else
-            Return l_GroupItem
-        End If
+        Return l_GroupItem
     End Function
 
     Private Function GetNextNode(ByVal aCurrentNode As CDtmGroup) As CDtmGroup

@@ -157,8 +157,7 @@ Public Class CDtmGroup
         Get
             ' Children are assumed to be CDtmGroup; any other child type makes this cast
             ' throw.
-            Dim lGroup As CDtmGroup = CType(GetChild(aChildNodeIndex), CDtmGroup)
-            Return lGroup
+            Return CType(GetChild(aChildNodeIndex), CDtmGroup)
         End Get
     End Property
 

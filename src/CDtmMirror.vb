@@ -592,8 +592,7 @@ Public Class CDtmMirror
 
 #Region "ICOM access functions for test"
     Private Function IGUIMirror_GetParameter(ByVal astrName As String) As IGUIParameter Implements IGUIMirror.GetParameter
-        Dim aCDtmParameter As CDtmParameter = Me.GetParameter(astrName)
-        Return aCDtmParameter
+        Return Me.GetParameter(astrName)
     End Function
 #End Region
 

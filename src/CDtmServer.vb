@@ -351,8 +351,7 @@ Public Class CDtmServer
         End If
 
         ' The loaded-from-device flag is set only for a successful, non-validating transfer.
-        ' The If expression is equivalent to (Not bError) AndAlso (Not bValidate).
-        GuiProcessFinished(transProgress.InvokeId, transProgress.IsCyclic, If((Not bError) And (Not bValidate), True, False))
+        GuiProcessFinished(transProgress.InvokeId, transProgress.IsCyclic, (Not bError) And (Not bValidate))
     End Sub
 
 
@@ -373,7 +372,6 @@ Public Class CDtmServer
             'Setting up the transactiongroup, identical ServerInvokeIds will always reuse the same transaction group here
             Dim commandList As New CDtmCommandList(aCommandList, CommunicationModule, m_RtContext)
             Dim rtResult As CRTTransactionGroup.RTTransactionGroupStatus
-            Dim result As Integer
             Dim strServerInvokeId As String = aCommandList.ServerInvokeId
             Dim transGroup As CRTTransactionGroup
             ' Identical ServerInvokeIds reuse one transaction group. Its old requests are
@@ -394,14 +392,11 @@ Public Class CDtmServer
             rtResult = transGroup.OpenConnection()
 
             'Add requests
-            result = 0
             If (rtResult = CRTTransactionGroup.RTTransactionGroupStatus.Done) Then
-                result += 1
                 rtResult = transGroup.AddRequests(commandList)
 
                 'Start processing
                 If (rtResult = CRTTransactionGroup.RTTransactionGroupStatus.Done) Then
-                    result += 1
                     rtResult = transGroup.ExecuteRequests(Me, aCommandList, True, True, True, False)
                 End If
             End If
@@ -441,7 +436,6 @@ Public Class CDtmServer
         Dim transGroup As CRTTransactionGroup = CType(m_TransGroups.Item(aInvokeId), CRTTransactionGroup)
         Try
             Dim result As CRTTransactionGroup.RTTransactionGroupStatus
-            Dim commProgress As CCommunicationProgress
             Dim command As CDtmCommand
             Dim transResult As CCommandList.eTransResult
             Dim request As CRTTransaction
@@ -466,7 +460,6 @@ Public Class CDtmServer
             If (transResult = CCommandList.eTransResult.Undefined) Then
                 ShowCommErrorMessage(aAsyncCommandList.Order)
             End If
-            commProgress = CCommunicationProgress.TryCast(aAsyncCommandList.Order.Progress)
 
 
             m_RtContext.Tracer.ReportMessage(String.Format("Communication task with {0} commands is processed and will be commited to data model.", aAsyncCommandList.Count), ITracer.RTSeverity.ieInfo)
@@ -491,7 +484,7 @@ Public Class CDtmServer
 
         ' Same flag rule as for online parameters, but a transaction group cancel neither ends
         ' a process nor asks for a save.
-        GuiProcessFinished(transProgress.InvokeId, transProgress.IsCyclic, If((Not bError) And (Not bValidate), True, False))
+        GuiProcessFinished(transProgress.InvokeId, transProgress.IsCyclic, (Not bError) And (Not bValidate))
     End Sub
 
 
@@ -1023,8 +1016,7 @@ Public Class CDtmServer
 
     Public Function IsReferencedMainParameter(ByVal aName As String) As Boolean
 
-        Dim bReuseChildParam As Boolean = DtmMirror.IsReferencedMainParameter(aName)
-        Return bReuseChildParam
+        Return DtmMirror.IsReferencedMainParameter(aName)
 
     End Function
 
@@ -1230,9 +1222,7 @@ Public Class CDtmServer
             ' convertible by CBool.
             Dim showInvisibleParameters As Boolean = CBool(DtmMirror.Environment.GetConfigValue("GUI.ShowInvisibleParameter", False))
 
-            Dim data As CGUIApplicationData = New CGUIApplicationData(tableIcon, showInvisibleParameters)
-
-            Return data
+            Return New CGUIApplicationData(tableIcon, showInvisibleParameters)
         End Get
     End Property
 
