@@ -152,18 +152,18 @@ Public MustInherit Class CDeviceDtm '29.08.2012: made abstract
       Case CRTDtmInterface.RTDtmEventType.eCommunicationStart
         ' The Boolean returned by the counter is forwarded as the payload of the in-progress
         ' change.
-        Dim i As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eInProgress)
-        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, i)
+        Dim bInProgress As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eInProgress)
+        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, bInProgress)
       Case CRTDtmInterface.RTDtmEventType.eCommunicationEnd
-        Dim i As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eFinished)
-        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, i)
+        Dim bInProgress As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eFinished)
+        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, bInProgress)
         m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationEnd, aEventParameter)
       Case CRTDtmInterface.RTDtmEventType.eCommOperationStart
-        Dim i As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eInProgress)
-        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, i)
+        Dim bInProgress As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eInProgress)
+        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, bInProgress)
       Case CRTDtmInterface.RTDtmEventType.eCommOperationEnd
-        Dim i As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eFinished)
-        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, i)
+        Dim bInProgress As Boolean = m_GuiObserver.SetCommunicationInProgressCounter(CommunicationInProgressStates.eFinished)
+        m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommunicationInProgressChanged, bInProgress)
         m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.eCommOperationEnd, aEventParameter)
       Case Else
         ' Base handling runs first, and FdtState is read only after it has processed the event.
@@ -173,9 +173,9 @@ Public MustInherit Class CDeviceDtm '29.08.2012: made abstract
           Case CRTDtmInterface.RTDtmEventType.eFdtStateChanged
             Select Case FdtState
               Case CRTDtmInterface.RTDtmFdtState.eDocumentActivated
-                Dim dataModel As CDtmMirror = m_DataModel.DtmMirror
-                If dataModel IsNot Nothing Then
-                  dataModel.SetInstanceInfo(RTContext.SystemTag, RTContext.DtmDeviceInfo.DeviceName)
+                Dim dtmMirror As CDtmMirror = m_DataModel.DtmMirror
+                If dtmMirror IsNot Nothing Then
+                  dtmMirror.SetInstanceInfo(RTContext.SystemTag, RTContext.DtmDeviceInfo.DeviceName)
                 End If
                 If dtmServer IsNot Nothing Then
                   dtmServer.SetGUIObserver(m_GuiObserver)

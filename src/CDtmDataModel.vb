@@ -80,8 +80,8 @@ Public Class CDtmDataModel
         ' The default ReCreateFromInstanceData returns this instance. An override may return a
         ' model built with the protected copy constructor, and Init then runs on that returned
         ' model rather than on Me.
-        Dim l_dataModelto As CDtmDataModel = ReCreateFromInstanceData(aDtmInit)
-        l_dataModelto.Init(aDtmInit)
+        Dim l_DataModel As CDtmDataModel = ReCreateFromInstanceData(aDtmInit)
+        l_DataModel.Init(aDtmInit)
     End Sub
 #End Region
 
@@ -130,8 +130,8 @@ Public Class CDtmDataModel
                 Case IRTDataModel.RTDtmPropertyKey.Date
                     ' CodeBase is a URI, and LocalPath turns it into a file path. The result
                     ' is the file's last write date with the time cut off.
-                    Dim DummyUrl As New Uri(l_myAssembly.CodeBase)
-                    Dim l_modDate As DateTime = File.GetLastWriteTime(DummyUrl.LocalPath).Date
+                    Dim l_CodeBaseUri As New Uri(l_myAssembly.CodeBase)
+                    Dim l_modDate As DateTime = File.GetLastWriteTime(l_CodeBaseUri.LocalPath).Date
                     Return l_modDate.Date
                 Case IRTDataModel.RTDtmPropertyKey.Description
                     ' Description, Name and Vendor assume the attribute is present on the

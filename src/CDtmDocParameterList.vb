@@ -29,7 +29,7 @@ Public Class CDtmDocParameterList
     Private m_CurrNodeItem As CDtmGroupItem
     Private m_CurrSeparator As CDtmGroupItem
     Private m_Mirror As CDtmMirror = Nothing
-    Private m_DictTextNoPrvFktnPrntOut As String
+    Private m_DictTextNoPrivFunctionPrintOut As String
 
 #End Region
 
@@ -49,7 +49,7 @@ Public Class CDtmDocParameterList
         Initialize()
 
         ' dictionary text to mark a group printout when it's a control group (no rights for PRogramming function)
-        m_DictTextNoPrvFktnPrntOut = m_Mirror.GetDictonaryText("Fdt.DTMDocumentation.NoPrivFktnParamsPrintOut")
+        m_DictTextNoPrivFunctionPrintOut = m_Mirror.GetDictonaryText("Fdt.DTMDocumentation.NoPrivFktnParamsPrintOut")
     End Sub
 
     ''' <summary>
@@ -65,7 +65,7 @@ Public Class CDtmDocParameterList
 
         m_CurrSeparator = aDtmDocParameterList.m_CurrSeparator
         ' dictionary text to mark a group printout when it's a control group (no rights for PRogramming function)
-        m_DictTextNoPrvFktnPrntOut = aDtmDocParameterList.m_DictTextNoPrvFktnPrntOut
+        m_DictTextNoPrivFunctionPrintOut = aDtmDocParameterList.m_DictTextNoPrivFunctionPrintOut
     End Sub
 
     Private Function IsParameter(ByVal aGroupItem As CDtmGroupItem) As Boolean
@@ -563,7 +563,7 @@ Public Class CDtmDocParameterList
                     If Not m_CurrentNode Is Nothing AndAlso m_CurrentNode.IsControl Then
                         ' A control group gets the dictionary text in parentheses after its
                         ' label path.
-                        l_Label = l_Label + " (" + m_DictTextNoPrvFktnPrntOut + ")"
+                        l_Label = l_Label + " (" + m_DictTextNoPrivFunctionPrintOut + ")"
                     End If
 
                     Return l_Label

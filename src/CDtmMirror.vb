@@ -179,8 +179,8 @@ Public Class CDtmMirror
         m_RtContext.Tracer.ReportMessage("CDtmMirror.DoneWriteGroup: Callback of CMirror.WriteNodeParameter called ", RTSeverity.RTInfo)
         If Not Me.m_GUIObserver Is Nothing Then
             Dim aGroup As CTransGroup = DirectCast(aTransClient, CTransGroup)
-            Dim aCdtmOrder As COrder = DirectCast(aOrder, COrder)
-            Dim bIsSucceeded As Boolean = aCdtmOrder.IsSucceeded
+            Dim aDtmOrder As COrder = DirectCast(aOrder, COrder)
+            Dim bIsSucceeded As Boolean = aDtmOrder.IsSucceeded
             Me.m_GUIObserver.GUIEvent(IGUIObserver.GuiManEventType.EvWriteGroupPara, New Object() {aTransClient.InvokeId, bIsSucceeded})
         End If
         Return True
@@ -191,8 +191,8 @@ Public Class CDtmMirror
         m_RtContext.Tracer.ReportMessage("CDtmMirror.DoneWriteParamList: Callback of CMirror.WriteParameter called ", RTSeverity.RTInfo)
         If Not Me.m_GUIObserver Is Nothing Then
             Dim aInvokeId As String = aTransClient.InvokeId
-            Dim aCdtmOrder As COrder = DirectCast(aOrder, COrder)
-            Dim bIsSucceeded As Boolean = aCdtmOrder.IsSucceeded
+            Dim aDtmOrder As COrder = DirectCast(aOrder, COrder)
+            Dim bIsSucceeded As Boolean = aDtmOrder.IsSucceeded
             Me.m_GUIObserver.GUIEvent(IGUIObserver.GuiManEventType.EvWriteParameter, New Object() {aInvokeId, bIsSucceeded})
         End If
         Return True
@@ -333,8 +333,8 @@ Public Class CDtmMirror
         ' An empty id goes straight to the root group. An unknown id is logged as a warning and
         ' also falls back to the root group.
         If astrFuncId <> String.Empty Then
-            Dim aTag As CDtmGroup = Me.GetGroup(astrFuncId)
-            If Not aTag Is Nothing Then Return aTag
+            Dim aGroup As CDtmGroup = Me.GetGroup(astrFuncId)
+            If Not aGroup Is Nothing Then Return aGroup
             CTraceLog.TraceWarningCC(m_EventLog, "No tree item in treetable for dtm function {0} found", astrFuncId)
         End If
         Return Me.GetRootGroup

@@ -215,31 +215,31 @@ Public Class CDtmServer
     Private Sub ShowCommErrorMessage(ByVal aOrder As COrder)
         Dim bValidate As Boolean = (aOrder.ValidateType <> COrder.eValidateType.Disabled)
 
-        Dim strMessage As String = String.Empty
+        Dim strMessageKey As String = String.Empty
         ' Validation takes precedence, so a failed validating read still shows the validation
         ' text.
         If (bValidate) Then
-            strMessage = "comm_err_at_device_validation"
+            strMessageKey = "comm_err_at_device_validation"
         Else
             If (aOrder.IsRead) Then
-                strMessage = "comm_err_at_param_upload"
+                strMessageKey = "comm_err_at_param_upload"
             Else
-                strMessage = "comm_err_at_param_download"
+                strMessageKey = "comm_err_at_param_download"
             End If
         End If
 
-        Dim strLangId As String = m_RtContext.GetRuntimeDictionaryMessage(strMessage)
+        Dim strMessageText As String = m_RtContext.GetRuntimeDictionaryMessage(strMessageKey)
 
         'Set Progress in OrderControl to 100 & Red
         Dim Progress As IWorkProgress = aOrder.Progress
         If (Not Progress Is Nothing) Then
             ' The order's progress goes to 100 with the error text before any dialog appears.
-            Progress.SetMessage(100, strLangId)
+            Progress.SetMessage(100, strMessageText)
         End If
 
         'wait dedicated error dialogue
         If (m_RtContext.FDTContainer.LogErrorsMode = CRTFdtContainerInterface.RTLogErrorsMode.LoggingErrors) Then  'show dialog only in the errors mode
-            m_RtContext.DisplayMessage(strLangId & Environment.NewLine & Environment.NewLine & m_RtContext.GetRuntimeDictionaryMessage("comm_recover_hint"), Nothing, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, Nothing, Nothing)
+            m_RtContext.DisplayMessage(strMessageText & Environment.NewLine & Environment.NewLine & m_RtContext.GetRuntimeDictionaryMessage("comm_recover_hint"), Nothing, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, Nothing, Nothing)
         End If
     End Sub
 
@@ -853,12 +853,12 @@ Public Class CDtmServer
 
         Dim aHashTable As New Hashtable
         Dim i As Integer
-        Dim aRowKey As String
+        Dim aRowName As String
 
         For i = 0 To aIconTable.RowCount - 1
-            aRowKey = aIconTable.GetName(i)
+            aRowName = aIconTable.GetName(i)
             ' The icon ID is the key and the row name the value. Duplicate IDs make Add throw.
-            aHashTable.Add(aIconTable.GetID(i), aRowKey)
+            aHashTable.Add(aIconTable.GetID(i), aRowName)
         Next i
 
         aModelBase.Close()
