@@ -262,7 +262,7 @@ Public MustInherit Class CDeviceDtm '29.08.2012: made abstract
         tRet = True
         RTContext.Communicator.CommProtocolObject = m_CommObj
         ' Proceed-on-error is set only when the config entry is true; it defaults to False.
-        If CBool(DTMConfigFile.GetConfigValue("FDT.CommunicationProceedOnError", False)) Then
+        If CBool(DTMConfigFile.GetConfigValue(FDT_COMMUNICATION_PROCEED_ON_ERROR_KEY, FDT_COMMUNICATION_PROCEED_ON_ERROR_DEF)) Then
           RTContext.Communicator.ErrorBehavior = CRTCommunicator.RTCommunicationErrorBehavior.ePROCEED_ON_ERROR
         End If
 
@@ -334,7 +334,7 @@ Public MustInherit Class CDeviceDtm '29.08.2012: made abstract
 
       dtmMirror.SetUserLevelFromUserRole(CDtmMirror.FDTUserRoleToGUIUserRole(RTContext.UserInformation))
       ' Validation stays active unless the config entry is set to true.
-      dtmMirror.SuppressValidation = CBool(DTMConfigFile.GetConfigValue("Model.SuppressValidation", False))
+      dtmMirror.SuppressValidation = CBool(DTMConfigFile.GetConfigValue(MODEL_SUPPRESS_VALIDATION_KEY, MODEL_SUPPRESS_VALIDATION_DEF))
 
       tRet = True
     Catch ex As Exception

@@ -30,7 +30,7 @@ Public Class CDtmAppEnvironment
             ' Defaults to True. When it is False, Nothing is returned and nothing is cached,
             ' so the setting is read again on every access. A value that cannot be converted
             ' to Boolean throws.
-            Dim bFlag As Boolean = CBool(GetConfigValue("Trace.TraceDataModelErrors", True))
+            Dim bFlag As Boolean = CBool(GetConfigValue(TRACE_TRACE_DATAMODEL_ERRORS_KEY, TRACE_TRACE_DATAMODEL_ERRORS_DEF))
             If Not bFlag Then
                 Return Nothing
             End If

@@ -150,7 +150,7 @@ Public Class CDtmDocParameterList
         ' again on every call.
         Dim l_blShowInvisibleParameter As Boolean
         ' core maybe temporarily showing invisible parameter
-        l_blShowInvisibleParameter = CBool(m_Mirror.Environment.GetConfigValue("GUI.ShowInvisibleParameter", False))
+        l_blShowInvisibleParameter = CBool(m_Mirror.Environment.GetConfigValue(GUI_SHOW_INVISIBLE_PARAMETER_KEY, GUI_SHOW_INVISIBLE_PARAMETER_DEF))
         Dim l_currentUserLevel As Integer = m_Mirror.UserLevel
 
         If Not l_blShowInvisibleParameter Then ' temporarily showing invisible parameter?

@@ -893,7 +893,7 @@ Public Class CDtmServer
             ' default) refuses every level. Text that is not an integer makes Integer.Parse
             ' throw, and nothing here catches it. Without an environment the mask check is
             ' skipped.
-            Dim levels As AutoSaveRequestLevels = CType(Integer.Parse(CType(environment.GetConfigValue("FDT.AutoSaveRequest", AutoSaveRequestLevels.None), String)), AutoSaveRequestLevels)
+            Dim levels As AutoSaveRequestLevels = CType(Integer.Parse(CType(environment.GetConfigValue(FDT_AUTO_SAVE_REQUEST_KEY, FDT_AUTO_SAVE_REQUEST_DEF), String)), AutoSaveRequestLevels)
             If ((levels And aRequestedBy) = 0) Then
                 Return False
             End If
@@ -1220,7 +1220,7 @@ Public Class CDtmServer
 
             ' Defaults to False when the setting is absent. The stored value must be
             ' convertible by CBool.
-            Dim showInvisibleParameters As Boolean = CBool(DtmMirror.Environment.GetConfigValue("GUI.ShowInvisibleParameter", False))
+            Dim showInvisibleParameters As Boolean = CBool(DtmMirror.Environment.GetConfigValue(GUI_SHOW_INVISIBLE_PARAMETER_KEY, GUI_SHOW_INVISIBLE_PARAMETER_DEF))
 
             Return New CGUIApplicationData(tableIcon, showInvisibleParameters)
         End Get
